@@ -24,8 +24,7 @@ Module General_Functions
 		Dim pApplication As IApplication
 
 		' AppRef gives the running ArcGIS application rather than starting a new one.
-		Dim pType as Type = Type.GetTypeFromProgID("esriFramework.AppRef")
-	    appRef = Activator.CreateInstance(pType)
+	    appRef = CreateObject("esriFramework.AppRef")
         pApplication = appRef
 
         If ClearStatusBar Then
@@ -755,7 +754,7 @@ Module General_Functions
                             bWordStart = True
                             bAfterSpace = False
                             iLastChar = 0
-                            iLastLine = i - 1
+                            iLastLine = Len(sOut)
                         ElseIf bAfterSpace Then
                             ' The line overflowed inside a word that follows a space. The space
                             ' and the letters already written after it are cut, a line break goes
@@ -764,7 +763,7 @@ Module General_Functions
                             sOut = Left(sOut, Len(sOut) - iLastChar) & vbCrLf & Right(sOut, iLastChar - 1) & sIn
                             bWordStart = False
                             bAfterSpace = False
-                            iLastLine = i - iLastChar
+                            iLastLine = Len(sOut) - iLastChar
                             iLastChar = 0
                         Else
                             ' There is no space since the last break, so the word is split. The
@@ -774,7 +773,7 @@ Module General_Functions
                             bWordStart = False
                             bAfterSpace = False
                             iLastChar = 0
-                            iLastLine = i - 1
+                            iLastLine = Len(sOut) - 2
                         End If
                     Else
                         sOut = sOut & sIn

@@ -323,7 +323,7 @@ Public Class ObraTorManager
         Dim pReadingDirection As IReadingDirection
 
         'Get a reference to the application object.
-        vApp = Activator.CreateInstance(System.Type.GetTypeFromProgID("esriFramework.AppRef"))
+        vApp = CreateObject("esriFramework.AppRef")
         pApp = CType(vApp, IApplication)
         pdoc = CType(pApp.Document, IMxDocument)
         pLayout = pdoc.PageLayout
@@ -1998,7 +1998,7 @@ EndGetClassBreakItems:
             'Get the frame proeperties for the layout legend frame.
 
             'Get a reference to the application object.
-            vTemp = Activator.CreateInstance(System.Type.GetTypeFromProgID("esriFramework.AppRef"))
+            vTemp = CreateObject("esriFramework.AppRef")
             pApp = CType(vTemp, IApplication)
             pdoc = CType(pApp.Document, IMxDocument)
             pLayout = pdoc.PageLayout
