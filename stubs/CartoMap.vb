@@ -253,7 +253,8 @@ Namespace ESRI.ArcGIS.Carto
         Public Property MapFrame As IMapFrame Implements IMapSurroundFrame.MapFrame
 
         ''' <summary>
-        ''' A legend's graphics laid out top-down from the frame's upper-left corner: the title when shown,
+        ''' A legend's graphics laid out top-down from the frame's upper-left corner (upper-right when it reads
+        ''' right to left): the title when shown,
         ''' then the graphics of each item drawn, with the format's gaps between them.
         ''' </summary>
         Public Function Graphics(ByVal Display As IDisplay, ByVal Data As Object) As IEnumElement Implements IGraphicsComposite.Graphics
@@ -265,7 +266,8 @@ Namespace ESRI.ArcGIS.Carto
             Dim Place = Sub(pElement As IElement)
                             Dim pBounds As New Envelope
                             pElement.QueryBounds(Display, pBounds)
-                            CType(pElement, ITransform2D).Move(pFrame.XMin - pBounds.XMin, dTop - dGap - pBounds.YMax)
+                            Dim dX As Double = If(CType(pLegend, IReadingDirection).RightToLeft, pFrame.XMax - pBounds.XMax, pFrame.XMin - pBounds.XMin)
+                            CType(pElement, ITransform2D).Move(dX, dTop - dGap - pBounds.YMax)
                             dTop = dTop - dGap - pBounds.Height
                             pGraphics.Add(pElement)
                         End Sub
