@@ -7,7 +7,6 @@ Namespace ESRI.ArcGIS.Geometry
 
     ''' <summary>Only a name: geometries are never reprojected by this stand-in.</summary>
     Public Interface ISpatialReference
-        Property Name As String
     End Interface
 
     Public Interface IGeometry
