@@ -325,7 +325,6 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Class
 
     Public Interface IDatasetName
-        Property Name As String
         ''' <summary>The kind of data source, such as "Shapefile Feature Class".</summary>
         Property Category As String
     End Interface
@@ -333,7 +332,6 @@ Namespace ESRI.ArcGIS.Geodatabase
     Public Class FeatureClassName
         Implements IDatasetName
 
-        Public Property Name As String Implements IDatasetName.Name
         Public Property Category As String Implements IDatasetName.Category
     End Class
 
