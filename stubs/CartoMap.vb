@@ -450,7 +450,6 @@ Namespace ESRI.ArcGIS.Carto
 
     Public Interface IGroupLayer
         Inherits ILayer
-        Sub Add(ByVal Layer As ILayer)
     End Interface
 
     Public Interface IFeatureLayer
@@ -498,29 +497,6 @@ Namespace ESRI.ArcGIS.Carto
         Public Sub AddExtension(ByVal ext As Object) Implements ILayerExtensions.AddExtension
             m_Extensions.Add(ext)
         End Sub
-    End Class
-
-    Public Class GroupLayerClass
-        Inherits LayerBase
-        Implements IGroupLayer, ICompositeLayer
-
-        Private ReadOnly m_Layers As New List(Of ILayer)
-
-        Public Sub Add(ByVal Layer As ILayer) Implements IGroupLayer.Add
-            m_Layers.Add(Layer)
-        End Sub
-
-        Public ReadOnly Property Count As Integer Implements ICompositeLayer.Count
-            Get
-                Return m_Layers.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property Layer(ByVal Index As Integer) As ILayer Implements ICompositeLayer.Layer
-            Get
-                Return m_Layers(Index)
-            End Get
-        End Property
     End Class
 
     ''' <summary>A layer of a feature class; joined, its feature class is the join (a RelQueryTable).</summary>
