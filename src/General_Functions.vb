@@ -719,9 +719,16 @@ Module General_Functions
             i = 1
             Do While i <= iLast
                 sIn = Mid(sText, i, 1)
-                If sIn = vbCrLf Then
+                ' A line break is written as it is and starts a new line; its second character
+                ' is stepped over.
+                If Mid(sText, i, 2) = vbCrLf Then
+                    sOut = sOut & vbCrLf
+                    iLastLine = Len(sOut)
+                    iLastChar = 0
+                    bAfterSpace = False
                     bWordStart = True
                     sIn = " "
+                    i = i + 1
                 End If
 
                 ' Spaces at the very start of the text, and right after a break, are dropped

@@ -905,7 +905,7 @@ Public Class ObraTorManager
 
                             If pNewShape.LowerRight.Y < pDynamicLegendEnv.LowerRight.Y Or bTitleMovedToNewColumn Then
                                 pTR.Y = pPageUpperRight.Y
-                                pTR.X = pTR.X - dColumnWidth - (pLegendPatch.HorizontalItemGap * PointsToPageUnits(pLayout) * (1 - dShrinkRatio / 5))
+                                pTR.X = pTR.X - dColumnWidth - (pLegendPatch.HorizontalItemGap * PointsToPageUnits(pLayout) * (1 - dShrinkRatio / 5 * iShrinkAttemptCount))
                                 dColumnWidth = 0
                                 'Translate the new graphic to the new element start position.
                                 pNewShape = New Envelope

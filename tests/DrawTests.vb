@@ -170,6 +170,7 @@ Public Class DrawTests
     Public Sub WrapTextRules()
         Assert.Equal("a$$NEWLINEb c", WrapText("a$$NEWLINEb c", 0))
         Assert.Equal("Hello" & vbCrLf & "World", WrapText("Hello$$NEWLINEWorld", 20))
+        Assert.Equal("Hello" & vbCrLf & "World" & vbCrLf & "wide", WrapText("Hello$$NEWLINEWorld wide", 8))
         Assert.Equal("abc" & vbCrLf & "defg", WrapText("abc defg", 5))
         Assert.Equal("ab-" & vbCrLf & "cd", WrapText("abcd", 3))
         Assert.Equal("Residenti-" & vbCrLf & "al low" & vbCrLf & "density" & vbCrLf & "housing", WrapText("Residential low density housing", 10))
