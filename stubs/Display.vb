@@ -15,7 +15,6 @@ Namespace ESRI.ArcGIS.Display
 
     Public Enum esriDisplayTransformationEnum
         esriTransformPosition = 1
-        esriTransformSize = 2
         esriTransformToMap = 4
         esriTransformToDevice = 8
     End Enum

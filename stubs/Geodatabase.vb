@@ -8,8 +8,6 @@ Imports ESRI.ArcGIS.Geometry
 Namespace ESRI.ArcGIS.Geodatabase
 
     Public Enum esriFieldType
-        esriFieldTypeSmallInteger = 0
-        esriFieldTypeInteger = 1
         esriFieldTypeSingle = 2
         esriFieldTypeDouble = 3
         esriFieldTypeString = 4
@@ -40,7 +38,6 @@ Namespace ESRI.ArcGIS.Geodatabase
     End Class
 
     Public Interface IFields
-        ReadOnly Property FieldCount As Integer
         ReadOnly Property Field(ByVal Index As Integer) As IField
     End Interface
 
@@ -48,12 +45,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         Implements IFields
 
         Friend ReadOnly Items As New List(Of IField)
-
-        Public ReadOnly Property FieldCount As Integer Implements IFields.FieldCount
-            Get
-                Return Items.Count
-            End Get
-        End Property
 
         Public ReadOnly Property Field(ByVal Index As Integer) As IField Implements IFields.Field
             Get

@@ -9,7 +9,6 @@ End Namespace
 Namespace ESRI.ArcGIS.esriSystem
 
     Public Enum esriUnits
-        esriUnknownUnits = 0
         esriInches = 1
         esriPoints = 2
         esriFeet = 3
