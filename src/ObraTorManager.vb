@@ -303,10 +303,10 @@ Public Class ObraTorManager
 
         Dim I As Object
         Dim lIndex As Object
-        Dim dShiftX As Double, dShiftY As Double, dTitleGap As Object
-        Dim dMoveXJ As Double, dMoveYJ As Double
+        Dim dShiftX As Double, dShiftY As Double, dVerticalGap As Object
+        Dim dMoveX As Double, dMoveY As Double
         Dim dColumnWidth As Object
-        Dim iLegendItemMapElementsIndex As Integer
+        Dim iLegendItemIndex As Integer
         Dim iCurrentLegendGraphic As Integer
         Dim iGraphicCount As Integer
         Dim vApp As Object
@@ -319,7 +319,7 @@ Public Class ObraTorManager
         Dim pLegendFrameAV As IActiveView
         Dim pLegendFrameDisplay As IDisplay
         Dim pLegend As ILegend2
-        Dim pLegendPatch As ILegendFormat
+        Dim pLegendFormat As ILegendFormat
         Dim pReadingDirection As IReadingDirection
 
         'Get a reference to the application object.
@@ -340,7 +340,7 @@ Public Class ObraTorManager
         'Get a pointer to the legend of the legend frame.
         pLegend = m_pLegendFrame.MapSurround
         ' The legend format supplies the gaps and title settings used to space the graphics.
-        pLegendPatch = pLegend.Format
+        pLegendFormat = pLegend.Format
 
         'Get a pointer to the reading direction of the legend frame.
         pReadingDirection = pLegend
@@ -350,7 +350,7 @@ Public Class ObraTorManager
         Dim pCurrentElement As IElement
         Dim Properties As IElementProperties
         Dim sElementName As String
-        Dim pElementDS As IElement
+        Dim pFrameEnvelopeElement As IElement
         Dim pLegendFrameElement As IElement
         Dim pGraphicsComposite As IGraphicsComposite
         Dim vGraphicsData As Object
@@ -369,15 +369,15 @@ Public Class ObraTorManager
         Dim pLegendItem As ILegendItem3
         Dim bDynamicLegend As Boolean
         Dim bCurrentLegendItemIsDynamicItem As Boolean
-        Dim bNoOp As Boolean
+        Dim bItemComplete As Boolean
         Dim bTitleMovedToNewColumn As Boolean
-        Dim pCurrentLegendItemMapElementLayer As ILayer
+        Dim pCurrentLegendItemLayer As ILayer
         Dim I2 As Object
         Dim I3 As Object
         Dim I4 As Object
         Dim K As Object
-        Dim pFormerTextElement As IElement
-        Dim pFormerTextArea As IEnvelope
+        Dim pPreviousGraphic As IElement
+        Dim pPreviousGraphicArea As IEnvelope
         Dim dShrinkRatio As Double
         Dim iShrinkAttemptCount As Integer
         Dim bFirstClass As Boolean
@@ -401,7 +401,7 @@ Public Class ObraTorManager
             If sElementName <> "MLCFRAMEENVELOPE" Then
                 DeleteCollection.Add(pCurrentElement)
             Else
-                pElementDS = pCurrentElement
+                pFrameEnvelopeElement = pCurrentElement
             End If
         Next
 
@@ -415,7 +415,7 @@ Public Class ObraTorManager
         pGraphicsComposite = pLegendFrameElement
 
         'Get the extent of the frame envelope element.
-        pDynamicLegendEnv = pElementDS.Geometry.Envelope
+        pDynamicLegendEnv = pFrameEnvelopeElement.Geometry.Envelope
         pPageUpperLeft = pDynamicLegendEnv.UpperLeft
         pPageUpperRight = pDynamicLegendEnv.UpperRight
         ' pTL and pTR are separate points used as the layout cursor. pPageUpperLeft and
@@ -452,47 +452,47 @@ Public Class ObraTorManager
         'Copy the legend frame graphics to the position of the dynamic legend.
         Dim pEnumGraphics As IEnumElement
         Dim CurrentElement As IElement
-        Dim dCloneShiftedElementArea As IEnvelope
+        Dim pGraphicArea As IEnvelope
         ' The pairing of items with graphics below depends on the order of this enumeration.
         pEnumGraphics = pGraphicsComposite.Graphics(pDisplay, vGraphicsData)
 
         pCloneableElement = pEnumGraphics.Next
-        Dim gcNewGraphicsComposite As IGroupElement
-        gcNewGraphicsComposite = New GroupElementClass
+        Dim pShiftedGraphics As IGroupElement
+        pShiftedGraphics = New GroupElementClass
 
         Do While Not pCloneableElement Is Nothing
             lIndex = lIndex + 1
             ' Each legend graphic is cloned so that the legend frame's own graphics stay where
             ' they are. Only the clones are moved and placed.
             CurrentElement = pCloneableElement.Clone
-            dCloneShiftedElementArea = New Envelope
-            CurrentElement.QueryBounds(pDisplay, dCloneShiftedElementArea)
+            pGraphicArea = New Envelope
+            CurrentElement.QueryBounds(pDisplay, pGraphicArea)
             MoveElementXY(CurrentElement, dShiftX, dShiftY)
-            gcNewGraphicsComposite.AddElement(CurrentElement)
+            pShiftedGraphics.AddElement(CurrentElement)
             pCloneableElement = pEnumGraphics.Next
         Loop
 
         'Pick out the legend items and the title.
-        pEnumGraphics = gcNewGraphicsComposite.Elements
+        pEnumGraphics = pShiftedGraphics.Elements
         Dim CurrentGraphicsElement As IElement
         CurrentGraphicsElement = pEnumGraphics.Next
-        Dim pLegendGraphicsItemsOcsDS As Collection
-        pLegendGraphicsItemsOcsDS = New Collection
+        Dim pPlacedLegendGraphics As Collection
+        pPlacedLegendGraphics = New Collection
         'Check if the legend title is shown.
-        bTitle = pLegendPatch.ShowTitle And Len(pLegend.Title) > 0
+        bTitle = pLegendFormat.ShowTitle And Len(pLegend.Title) > 0
         If bTitle And Not CurrentGraphicsElement Is Nothing Then
             'Process the legend title.
-            dCloneShiftedElementArea = New Envelope
-            CurrentGraphicsElement.QueryBounds(pDisplay, dCloneShiftedElementArea)
-            If Not dCloneShiftedElementArea.IsEmpty Then
+            pGraphicArea = New Envelope
+            CurrentGraphicsElement.QueryBounds(pDisplay, pGraphicArea)
+            If Not pGraphicArea.IsEmpty Then
                 ' The cursor moves to the lower corner of the title so that the first item is
                 ' placed below it.
                 If pReadingDirection.RightToLeft Then
-                    pTR.Y = dCloneShiftedElementArea.LowerRight.Y
-                    pTR.X = dCloneShiftedElementArea.LowerRight.X
+                    pTR.Y = pGraphicArea.LowerRight.Y
+                    pTR.X = pGraphicArea.LowerRight.X
                 Else
-                    pTL.Y = dCloneShiftedElementArea.LowerLeft.Y
-                    pTL.X = dCloneShiftedElementArea.LowerLeft.X
+                    pTL.Y = pGraphicArea.LowerLeft.Y
+                    pTL.X = pGraphicArea.LowerLeft.X
                 End If
             End If
             'Set the legend gragphic name so it can be identified as the legend title.
@@ -502,7 +502,7 @@ Public Class ObraTorManager
             ' This name marks the element as the legend title among the placed graphics.
             Properties.Name = sName
             'Add the title to the dynamic legend item collection.
-            pLegendGraphicsItemsOcsDS.Add(CurrentGraphicsElement)
+            pPlacedLegendGraphics.Add(CurrentGraphicsElement)
             CurrentGraphicsElement = pEnumGraphics.Next
         End If
 
@@ -528,14 +528,14 @@ Public Class ObraTorManager
         Next lIndex
 
         'Set look-up values for current legend items.
-        iLegendItemMapElementsIndex = 1 'Legend items index starts at one.
-        ' bNoOp starts True so the first graphic after the title is treated as the start of
+        iLegendItemIndex = 1 'Legend items index starts at one.
+        ' bItemComplete starts True so the first graphic after the title is treated as the start of
         ' the first legend item.
-        bNoOp = True
+        bItemComplete = True
         pNewLegendItemGraphics = New Collection
         dColumnWidth = 0
         bCurrentLegendItemIsDynamicItem = True
-        dTitleGap = 0
+        dVerticalGap = 0
         bFirstClass = True
         bPageAcrossBorder = False
         bTitleMovedToNewColumn = False
@@ -549,13 +549,13 @@ Public Class ObraTorManager
 
             'At the first graphic of a legend item, determine how many graphics are
             'associated with the legend item and whether it is a dynamic legend item.
-            If bNoOp = True Then
+            If bItemComplete = True Then
                 'Remember the graphic index (lIndex) as the first legend graphic index for the legend item.
                 iCurrentLegendGraphic = lIndex
-                If iLegendItemMapElementsIndex <= LegendItemCollection.Count Then
+                If iLegendItemIndex <= LegendItemCollection.Count Then
                     'Get the layer of the legend item.
-                    pLegendItem = LegendItemCollection(iLegendItemMapElementsIndex)
-                    pCurrentLegendItemMapElementLayer = pLegendItem.Layer
+                    pLegendItem = LegendItemCollection(iLegendItemIndex)
+                    pCurrentLegendItemLayer = pLegendItem.Layer
                     'Check if layer is a dynamic legend.
                     bDynamicLegend = IsDynamicLegend(pLegendItem)
                 End If
@@ -571,20 +571,20 @@ Public Class ObraTorManager
 
                 'A legend item with a single graphic is complete.
                 If iGraphicCount <= 1 Then
-                    iLegendItemMapElementsIndex = iLegendItemMapElementsIndex + 1
-                    bNoOp = True
+                    iLegendItemIndex = iLegendItemIndex + 1
+                    bItemComplete = True
                 Else
-                    bNoOp = False
+                    bItemComplete = False
                 End If
             Else
                 'Check if the current position is the last position for the current legend item.
                 If lIndex >= iCurrentLegendGraphic + iGraphicCount - 1 Then
-                    iLegendItemMapElementsIndex = iLegendItemMapElementsIndex + 1
-                    bNoOp = True
+                    iLegendItemIndex = iLegendItemIndex + 1
+                    bItemComplete = True
                 End If
             End If
 
-            If bNoOp = True Then
+            If bItemComplete = True Then
 
                 ' Only items of layers listed as dynamic are filtered against the page, and
                 ' other items keep all their graphics. The filter can return an empty
@@ -608,11 +608,11 @@ Public Class ObraTorManager
                         'Shift the selected legend frame elements to the top of the dynamic legend frame.
                         'Set the horizontal and vertical item and patch gaps.
                         'Vertical shift.
-                        dCloneShiftedElementArea = New Envelope
-                        pCurrentGraphicElement.QueryBounds(pDisplay, dCloneShiftedElementArea)
+                        pGraphicArea = New Envelope
+                        pCurrentGraphicElement.QueryBounds(pDisplay, pGraphicArea)
                         ' Graphics with empty bounds are skipped entirely, so they are neither
                         ' placed nor added to the output collection.
-                        If Not dCloneShiftedElementArea.IsEmpty Then
+                        If Not pGraphicArea.IsEmpty Then
 
                             ' The gap above a graphic depends on its place. The first graphic
                             ' of the first placed item uses the legend TitleGap, which is zero
@@ -624,9 +624,9 @@ Public Class ObraTorManager
                                 If bFirstClass Then
                                     bFirstClass = False
                                     If bTitle = True Then
-                                        dTitleGap = pLegendPatch.TitleGap * PointsToPageUnits(pLayout)
+                                        dVerticalGap = pLegendFormat.TitleGap * PointsToPageUnits(pLayout)
                                     Else
-                                        dTitleGap = 0
+                                        dVerticalGap = 0
                                     End If
                                 ElseIf pLegendItem.NewColumn Then
                                     ' The " NEWCOLUMN" suffix marks the element so that the
@@ -639,7 +639,7 @@ Public Class ObraTorManager
                                         pTR.Y = pPageUpperRight.Y
                                         ' For right-to-left legends, columns advance leftward
                                         ' from the right edge by the same amount.
-                                        pTR.X = pTR.X - dColumnWidth - (pLegendPatch.HorizontalItemGap * PointsToPageUnits(pLayout))
+                                        pTR.X = pTR.X - dColumnWidth - (pLegendFormat.HorizontalItemGap * PointsToPageUnits(pLayout))
                                     Else
                                         pTL.Y = pPageUpperLeft.Y
                                         ' The next column starts at the top of the envelope,
@@ -647,15 +647,15 @@ Public Class ObraTorManager
                                         ' right. Example: a cursor X of 1.0, a widest element
                                         ' of 2.5 and a gap of 0.2 page units give a new column
                                         ' X of 3.7.
-                                        pTL.X = pTL.X + dColumnWidth + (pLegendPatch.HorizontalItemGap * PointsToPageUnits(pLayout))
+                                        pTL.X = pTL.X + dColumnWidth + (pLegendFormat.HorizontalItemGap * PointsToPageUnits(pLayout))
                                     End If
                                     dColumnWidth = 0
-                                    dTitleGap = 0
+                                    dVerticalGap = 0
                                 Else
-                                    dTitleGap = pLegendPatch.VerticalItemGap * PointsToPageUnits(pLayout)
+                                    dVerticalGap = pLegendFormat.VerticalItemGap * PointsToPageUnits(pLayout)
                                 End If
                             Else
-                                dTitleGap = pLegendPatch.VerticalPatchGap * PointsToPageUnits(pLayout)
+                                dVerticalGap = pLegendFormat.VerticalPatchGap * PointsToPageUnits(pLayout)
                             End If
 
                             ' The move puts the element's upper corner on the cursor and then
@@ -664,36 +664,36 @@ Public Class ObraTorManager
                             ' the lower corner of the previous graphic.
                             If pReadingDirection.RightToLeft Then
                                 'Right-to-left reading direction.
-                                dMoveXJ = pTR.X - dCloneShiftedElementArea.UpperRight.X
-                                dMoveYJ = pTR.Y - dCloneShiftedElementArea.UpperRight.Y - dTitleGap
+                                dMoveX = pTR.X - pGraphicArea.UpperRight.X
+                                dMoveY = pTR.Y - pGraphicArea.UpperRight.Y - dVerticalGap
                             Else
                                 'Left-to-right reading direction.
-                                dMoveXJ = pTL.X - dCloneShiftedElementArea.UpperLeft.X
-                                dMoveYJ = pTL.Y - dCloneShiftedElementArea.UpperLeft.Y - dTitleGap
+                                dMoveX = pTL.X - pGraphicArea.UpperLeft.X
+                                dMoveY = pTL.Y - pGraphicArea.UpperLeft.Y - dVerticalGap
                             End If
 
-                            MoveElementXY(pCurrentGraphicElement, dMoveXJ, dMoveYJ)
+                            MoveElementXY(pCurrentGraphicElement, dMoveX, dMoveY)
                             'Measure elment dimensions.
-                            dCloneShiftedElementArea = New Envelope
-                            pCurrentGraphicElement.QueryBounds(pDisplay, dCloneShiftedElementArea)
+                            pGraphicArea = New Envelope
+                            pCurrentGraphicElement.QueryBounds(pDisplay, pGraphicArea)
 
                             'Update the largest width for new column calculation.
-                            If dCloneShiftedElementArea.Width > dColumnWidth Then
-                                dColumnWidth = dCloneShiftedElementArea.Width
+                            If pGraphicArea.Width > dColumnWidth Then
+                                dColumnWidth = pGraphicArea.Width
                             End If
 
                             'Update the current position.
                             If pReadingDirection.RightToLeft Then
                                 'Right-to-left reading direction.
-                                pTR.X = dCloneShiftedElementArea.LowerRight.X
-                                pTR.Y = dCloneShiftedElementArea.LowerRight.Y
+                                pTR.X = pGraphicArea.LowerRight.X
+                                pTR.Y = pGraphicArea.LowerRight.Y
                                 'Deal with a patch that extends beyond the bottom of the frame.
                                 If m_bKeepTitleWithPatch Then
                                     If TypeOf pCurrentGraphicElement Is ITextElement Then
                                         ' In the first layout the look-ahead sees only the
                                         ' graphics of the current item. In the shrink pass it
                                         ' sees the whole legend.
-                                        bTitleMovedToNewColumn = TitleSeparatedFromPatch(pTR, dTitleGap, pNewLegendItemGraphics, I2, _
+                                        bTitleMovedToNewColumn = TitleSeparatedFromPatch(pTR, dVerticalGap, pNewLegendItemGraphics, I2, _
                                                                                          pDynamicLegendEnv, pDisplay)
                                     Else
                                         bTitleMovedToNewColumn = False
@@ -704,43 +704,43 @@ Public Class ObraTorManager
 
                                 ' When the graphic reaches below the envelope, or the title
                                 ' would be left alone at the bottom of the column, the graphic
-                                ' moves to the top of a new column. dTitleGap is zeroed first,
+                                ' moves to the top of a new column. dVerticalGap is zeroed first,
                                 ' so the first graphic of a column sits flush with the top of
                                 ' the envelope.
-                                If dCloneShiftedElementArea.LowerRight.Y < pDynamicLegendEnv.LowerRight.Y Or bTitleMovedToNewColumn Then
+                                If pGraphicArea.LowerRight.Y < pDynamicLegendEnv.LowerRight.Y Or bTitleMovedToNewColumn Then
                                     pTR.Y = pPageUpperRight.Y
-                                    pTR.X = pTR.X - dColumnWidth - (pLegendPatch.HorizontalItemGap * PointsToPageUnits(pLayout))
+                                    pTR.X = pTR.X - dColumnWidth - (pLegendFormat.HorizontalItemGap * PointsToPageUnits(pLayout))
                                     dColumnWidth = 0
-                                    dTitleGap = 0
+                                    dVerticalGap = 0
                                     'Translate the new graphic to the new element start position.
-                                    dCloneShiftedElementArea = New Envelope
-                                    pCurrentGraphicElement.QueryBounds(pDisplay, dCloneShiftedElementArea)
-                                    dMoveXJ = pTR.X - dCloneShiftedElementArea.UpperRight.X
-                                    dMoveYJ = pTR.Y - dCloneShiftedElementArea.UpperRight.Y - dTitleGap
-                                    MoveElementXY(pCurrentGraphicElement, dMoveXJ, dMoveYJ)
-                                    dCloneShiftedElementArea = New Envelope
-                                    pCurrentGraphicElement.QueryBounds(pDisplay, dCloneShiftedElementArea)
+                                    pGraphicArea = New Envelope
+                                    pCurrentGraphicElement.QueryBounds(pDisplay, pGraphicArea)
+                                    dMoveX = pTR.X - pGraphicArea.UpperRight.X
+                                    dMoveY = pTR.Y - pGraphicArea.UpperRight.Y - dVerticalGap
+                                    MoveElementXY(pCurrentGraphicElement, dMoveX, dMoveY)
+                                    pGraphicArea = New Envelope
+                                    pCurrentGraphicElement.QueryBounds(pDisplay, pGraphicArea)
                                     'Update elment width which might have chenged.
-                                    If dCloneShiftedElementArea.Width > dColumnWidth Then
-                                        dColumnWidth = dCloneShiftedElementArea.Width
+                                    If pGraphicArea.Width > dColumnWidth Then
+                                        dColumnWidth = pGraphicArea.Width
                                     End If
                                     'Update the current position.
-                                    pTR.X = dCloneShiftedElementArea.LowerRight.X
-                                    pTR.Y = dCloneShiftedElementArea.LowerRight.Y
+                                    pTR.X = pGraphicArea.LowerRight.X
+                                    pTR.Y = pGraphicArea.LowerRight.Y
                                 End If
 
                                 'Check if row is across the left page border.
-                                If dCloneShiftedElementArea.LowerLeft.X < pDynamicLegendEnv.LowerLeft.X Then
+                                If pGraphicArea.LowerLeft.X < pDynamicLegendEnv.LowerLeft.X Then
                                     bPageAcrossBorder = True
                                 End If
                             Else
                                 'Left-to-right reading direction.
-                                pTL.X = dCloneShiftedElementArea.LowerLeft.X
-                                pTL.Y = dCloneShiftedElementArea.LowerLeft.Y
+                                pTL.X = pGraphicArea.LowerLeft.X
+                                pTL.Y = pGraphicArea.LowerLeft.Y
                                 'Deal with a patch that extends beyond the bottom of the frame.
                                 If m_bKeepTitleWithPatch Then
                                     If TypeOf pCurrentGraphicElement Is ITextElement Then
-                                        bTitleMovedToNewColumn = TitleSeparatedFromPatch(pTL, dTitleGap, pNewLegendItemGraphics, I2, _
+                                        bTitleMovedToNewColumn = TitleSeparatedFromPatch(pTL, dVerticalGap, pNewLegendItemGraphics, I2, _
                                                                                          pDynamicLegendEnv, pDisplay)
                                     Else
                                         bTitleMovedToNewColumn = False
@@ -751,36 +751,36 @@ Public Class ObraTorManager
 
                                 ' This is the same column break as in the right-to-left
                                 ' branch, but advancing to the right.
-                                If dCloneShiftedElementArea.LowerLeft.Y < pDynamicLegendEnv.LowerLeft.Y Or bTitleMovedToNewColumn Then
+                                If pGraphicArea.LowerLeft.Y < pDynamicLegendEnv.LowerLeft.Y Or bTitleMovedToNewColumn Then
                                     pTL.Y = pPageUpperLeft.Y
-                                    pTL.X = pTL.X + dColumnWidth + (pLegendPatch.HorizontalItemGap * PointsToPageUnits(pLayout))
+                                    pTL.X = pTL.X + dColumnWidth + (pLegendFormat.HorizontalItemGap * PointsToPageUnits(pLayout))
                                     dColumnWidth = 0
-                                    dTitleGap = 0
+                                    dVerticalGap = 0
                                     'Translate the new graphic to the new element start position.
-                                    dCloneShiftedElementArea = New Envelope
-                                    pCurrentGraphicElement.QueryBounds(pDisplay, dCloneShiftedElementArea)
-                                    dMoveXJ = pTL.X - dCloneShiftedElementArea.UpperLeft.X
-                                    dMoveYJ = pTL.Y - dCloneShiftedElementArea.UpperLeft.Y - dTitleGap
-                                    MoveElementXY(pCurrentGraphicElement, dMoveXJ, dMoveYJ)
-                                    dCloneShiftedElementArea = New Envelope
-                                    pCurrentGraphicElement.QueryBounds(pDisplay, dCloneShiftedElementArea)
+                                    pGraphicArea = New Envelope
+                                    pCurrentGraphicElement.QueryBounds(pDisplay, pGraphicArea)
+                                    dMoveX = pTL.X - pGraphicArea.UpperLeft.X
+                                    dMoveY = pTL.Y - pGraphicArea.UpperLeft.Y - dVerticalGap
+                                    MoveElementXY(pCurrentGraphicElement, dMoveX, dMoveY)
+                                    pGraphicArea = New Envelope
+                                    pCurrentGraphicElement.QueryBounds(pDisplay, pGraphicArea)
                                     'Update elment width which might have chenged.
-                                    If dCloneShiftedElementArea.Width > dColumnWidth Then
-                                        dColumnWidth = dCloneShiftedElementArea.Width
+                                    If pGraphicArea.Width > dColumnWidth Then
+                                        dColumnWidth = pGraphicArea.Width
                                     End If
                                     'Update the current position.
-                                    pTL.X = dCloneShiftedElementArea.LowerLeft.X
-                                    pTL.Y = dCloneShiftedElementArea.LowerLeft.Y
+                                    pTL.X = pGraphicArea.LowerLeft.X
+                                    pTL.Y = pGraphicArea.LowerLeft.Y
                                 End If
 
                                 'Check if row is across the right page border.
-                                If dCloneShiftedElementArea.LowerRight.X > pDynamicLegendEnv.LowerRight.X Then
+                                If pGraphicArea.LowerRight.X > pDynamicLegendEnv.LowerRight.X Then
                                     bPageAcrossBorder = True
                                 End If
                             End If
 
                             'Add the legend graphic element to the collection used to shrink rows that are too big for the legend frame.
-                            pLegendGraphicsItemsOcsDS.Add(pCurrentGraphicElement)
+                            pPlacedLegendGraphics.Add(pCurrentGraphicElement)
                         End If
                     Next
 
@@ -799,11 +799,11 @@ Public Class ObraTorManager
             'remove rows from the page which do not fit.
             If m_bShrinkElementsToFit Then
                 'Initialize variables before iteration.
-                pFormerTextElement = Nothing
+                pPreviousGraphic = Nothing
                 'The element shrink ratio.
                 dShrinkRatio = m_lShrinkPercentage / 100
                 iShrinkAttemptCount = 0
-                dTitleGap = 0
+                dVerticalGap = 0
                 dColumnWidth = 0
                 ' Scaling is cumulative because graphics are scaled in place. The count is
                 ' tested before it is incremented, so at most six passes run. At a factor of
@@ -821,31 +821,31 @@ Public Class ObraTorManager
                     'Increment iteration index.
                     iShrinkAttemptCount = iShrinkAttemptCount + 1
                     bPageAcrossBorder = False
-                    pFormerTextElement = Nothing
-                    dTitleGap = 0
+                    pPreviousGraphic = Nothing
+                    dVerticalGap = 0
                     dColumnWidth = 0
-                    For I4 = 1 To pLegendGraphicsItemsOcsDS.Count
-                        pCurrentLegendGraphic = pLegendGraphicsItemsOcsDS(I4)
+                    For I4 = 1 To pPlacedLegendGraphics.Count
+                        pCurrentLegendGraphic = pPlacedLegendGraphics(I4)
                         pNewShape = New Envelope
                         pCurrentLegendGraphic.QueryBounds(pDisplay, pNewShape)
-                        If Not pFormerTextElement Is Nothing Then
-                            pFormerTextArea = New Envelope
-                            pFormerTextElement.QueryBounds(pDisplay, pFormerTextArea)
-                            If pFormerTextArea.LowerLeft.X = pNewShape.LowerLeft.X Then
-                                dTitleGap = pFormerTextArea.LowerLeft.Y - pNewShape.UpperLeft.Y
+                        If Not pPreviousGraphic Is Nothing Then
+                            pPreviousGraphicArea = New Envelope
+                            pPreviousGraphic.QueryBounds(pDisplay, pPreviousGraphicArea)
+                            If pPreviousGraphicArea.LowerLeft.X = pNewShape.LowerLeft.X Then
+                                dVerticalGap = pPreviousGraphicArea.LowerLeft.Y - pNewShape.UpperLeft.Y
                                 ' When the previous graphic, measured from its copy taken
                                 ' before scaling, has the same left X as this graphic, the gap
                                 ' between them is kept and scaled by the same factor. Example:
                                 ' a previous bottom of 5.0 and a current top of 4.8 give a gap
                                 ' of 0.2, which becomes 0.19 at a factor of 0.95.
-                                dTitleGap = dTitleGap * (1 - dShrinkRatio / 5)
+                                dVerticalGap = dVerticalGap * (1 - dShrinkRatio / 5)
                             End If
                         End If
                         'Keep a copy of the element before it is scaled.
                         pCloneableElement = pCurrentLegendGraphic
                         ' The copy is taken before Scale so that the next graphic measures its
                         ' gap against the unscaled position.
-                        pFormerTextElement = pCloneableElement.Clone
+                        pPreviousGraphic = pCloneableElement.Clone
                         Properties = pCurrentLegendGraphic
                         sElementName = Properties.Name
                         pTransform2D = pCurrentLegendGraphic
@@ -860,10 +860,10 @@ Public Class ObraTorManager
                                 ' In the shrink pass the horizontal gap shrinks linearly with
                                 ' the pass count. Example: at a ratio of 0.25, the second pass
                                 ' uses 1 - 0.05 * 2 = 0.9 of the gap.
-                                pTR.X = pTR.X - dColumnWidth - (pLegendPatch.HorizontalItemGap * PointsToPageUnits(pLayout) * (1 - dShrinkRatio / 5 * iShrinkAttemptCount))
+                                pTR.X = pTR.X - dColumnWidth - (pLegendFormat.HorizontalItemGap * PointsToPageUnits(pLayout) * (1 - dShrinkRatio / 5 * iShrinkAttemptCount))
                             Else
                                 pTL.Y = pPageUpperLeft.Y
-                                pTL.X = pTL.X + dColumnWidth + (pLegendPatch.HorizontalItemGap * PointsToPageUnits(pLayout) * (1 - dShrinkRatio / 5 * iShrinkAttemptCount))
+                                pTL.X = pTL.X + dColumnWidth + (pLegendFormat.HorizontalItemGap * PointsToPageUnits(pLayout) * (1 - dShrinkRatio / 5 * iShrinkAttemptCount))
                             End If
 
                             dColumnWidth = 0
@@ -872,15 +872,15 @@ Public Class ObraTorManager
                         'Translate the new graphic to the new element start position.
                         If pReadingDirection.RightToLeft Then
                             'Right-to-left reading direction.
-                            dMoveXJ = pTR.X - pNewShape.UpperRight.X
-                            dMoveYJ = pTR.Y - pNewShape.UpperRight.Y - dTitleGap
+                            dMoveX = pTR.X - pNewShape.UpperRight.X
+                            dMoveY = pTR.Y - pNewShape.UpperRight.Y - dVerticalGap
                         Else
                             'Left-to-right reading direction.
-                            dMoveXJ = pTL.X - pNewShape.UpperLeft.X
-                            dMoveYJ = pTL.Y - pNewShape.UpperLeft.Y - dTitleGap
+                            dMoveX = pTL.X - pNewShape.UpperLeft.X
+                            dMoveY = pTL.Y - pNewShape.UpperLeft.Y - dVerticalGap
                         End If
 
-                        MoveElementXY(pCurrentLegendGraphic, dMoveXJ, dMoveYJ)
+                        MoveElementXY(pCurrentLegendGraphic, dMoveX, dMoveY)
                         pNewShape = New Envelope
                         pCurrentLegendGraphic.QueryBounds(pDisplay, pNewShape)
                         If pNewShape.Width > dColumnWidth Then
@@ -894,7 +894,7 @@ Public Class ObraTorManager
                             'Deal with a patch that extends beyond the bottom of the frame.
                             If m_bKeepTitleWithPatch Then
                                 If TypeOf pCurrentLegendGraphic Is ITextElement Then
-                                    bTitleMovedToNewColumn = TitleSeparatedFromPatch(pTR, dTitleGap, pLegendGraphicsItemsOcsDS, I4, _
+                                    bTitleMovedToNewColumn = TitleSeparatedFromPatch(pTR, dVerticalGap, pPlacedLegendGraphics, I4, _
                                                                                      pDynamicLegendEnv, pDisplay)
                                 Else
                                     bTitleMovedToNewColumn = False
@@ -905,14 +905,14 @@ Public Class ObraTorManager
 
                             If pNewShape.LowerRight.Y < pDynamicLegendEnv.LowerRight.Y Or bTitleMovedToNewColumn Then
                                 pTR.Y = pPageUpperRight.Y
-                                pTR.X = pTR.X - dColumnWidth - (pLegendPatch.HorizontalItemGap * PointsToPageUnits(pLayout) * (1 - dShrinkRatio / 5 * iShrinkAttemptCount))
+                                pTR.X = pTR.X - dColumnWidth - (pLegendFormat.HorizontalItemGap * PointsToPageUnits(pLayout) * (1 - dShrinkRatio / 5 * iShrinkAttemptCount))
                                 dColumnWidth = 0
                                 'Translate the new graphic to the new element start position.
                                 pNewShape = New Envelope
                                 pCurrentLegendGraphic.QueryBounds(pDisplay, pNewShape)
-                                dMoveXJ = pTR.X - pNewShape.UpperRight.X
-                                dMoveYJ = pTR.Y - pNewShape.UpperRight.Y
-                                MoveElementXY(pCurrentLegendGraphic, dMoveXJ, dMoveYJ)
+                                dMoveX = pTR.X - pNewShape.UpperRight.X
+                                dMoveY = pTR.Y - pNewShape.UpperRight.Y
+                                MoveElementXY(pCurrentLegendGraphic, dMoveX, dMoveY)
                                 pNewShape = New Envelope
                                 pCurrentLegendGraphic.QueryBounds(pDisplay, pNewShape)
                                 If pNewShape.Width > dColumnWidth Then
@@ -935,7 +935,7 @@ Public Class ObraTorManager
                             'Deal with a patch that extends beyond the bottom of the frame.
                             If m_bKeepTitleWithPatch Then
                                 If TypeOf pCurrentLegendGraphic Is ITextElement Then
-                                    bTitleMovedToNewColumn = TitleSeparatedFromPatch(pTL, dTitleGap, pLegendGraphicsItemsOcsDS, I4, _
+                                    bTitleMovedToNewColumn = TitleSeparatedFromPatch(pTL, dVerticalGap, pPlacedLegendGraphics, I4, _
                                                                                      pDynamicLegendEnv, pDisplay)
                                 Else
                                     bTitleMovedToNewColumn = False
@@ -946,14 +946,14 @@ Public Class ObraTorManager
 
                             If pNewShape.LowerLeft.Y < pDynamicLegendEnv.LowerLeft.Y Or bTitleMovedToNewColumn Then
                                 pTL.Y = pPageUpperLeft.Y
-                                pTL.X = pTL.X + dColumnWidth + (pLegendPatch.HorizontalItemGap * PointsToPageUnits(pLayout) * (1 - dShrinkRatio / 5 * iShrinkAttemptCount))
+                                pTL.X = pTL.X + dColumnWidth + (pLegendFormat.HorizontalItemGap * PointsToPageUnits(pLayout) * (1 - dShrinkRatio / 5 * iShrinkAttemptCount))
                                 dColumnWidth = 0
                                 'Translate the new graphic to the new element start position.
                                 pNewShape = New Envelope
                                 pCurrentLegendGraphic.QueryBounds(pDisplay, pNewShape)
-                                dMoveXJ = pTL.X - pNewShape.UpperLeft.X
-                                dMoveYJ = pTL.Y - pNewShape.UpperLeft.Y
-                                MoveElementXY(pCurrentLegendGraphic, dMoveXJ, dMoveYJ)
+                                dMoveX = pTL.X - pNewShape.UpperLeft.X
+                                dMoveY = pTL.Y - pNewShape.UpperLeft.Y
+                                MoveElementXY(pCurrentLegendGraphic, dMoveX, dMoveY)
                                 pNewShape = New Envelope
                                 pCurrentLegendGraphic.QueryBounds(pDisplay, pNewShape)
                                 If pNewShape.Width > dColumnWidth Then
@@ -982,8 +982,8 @@ Public Class ObraTorManager
                     ' is not cleared again, so that graphic and every later one are left out
                     ' of the legend.
                     bPageAcrossBorder = False
-                    For I3 = 1 To pLegendGraphicsItemsOcsDS.Count
-                        pCurrentLegendGraphic = pLegendGraphicsItemsOcsDS(I3)
+                    For I3 = 1 To pPlacedLegendGraphics.Count
+                        pCurrentLegendGraphic = pPlacedLegendGraphics(I3)
                         pNewShape = New Envelope
                         pCurrentLegendGraphic.QueryBounds(pDisplay, pNewShape)
                         If pReadingDirection.RightToLeft Then
@@ -1002,16 +1002,16 @@ Public Class ObraTorManager
                 Else
                     ' With frame expansion allowed, all graphics are kept even if they still
                     ' cross the edge after the last pass.
-                    For I3 = 1 To pLegendGraphicsItemsOcsDS.Count
-                        m_pDynamicLegendElement.AddElement(pLegendGraphicsItemsOcsDS(I3))
+                    For I3 = 1 To pPlacedLegendGraphics.Count
+                        m_pDynamicLegendElement.AddElement(pPlacedLegendGraphics(I3))
                     Next
                 End If
             Else
                 ' Without shrinking, the same trimming is applied to the first layout.
                 If Not m_bAllowFrameExpansion Then
                     bPageAcrossBorder = False
-                    For K = 1 To pLegendGraphicsItemsOcsDS.Count
-                        pCurrentLegendGraphic = pLegendGraphicsItemsOcsDS(K)
+                    For K = 1 To pPlacedLegendGraphics.Count
+                        pCurrentLegendGraphic = pPlacedLegendGraphics(K)
                         pNewShape = New Envelope
                         pCurrentLegendGraphic.QueryBounds(pDisplay, pNewShape)
                         If pReadingDirection.RightToLeft Then
@@ -1028,15 +1028,15 @@ Public Class ObraTorManager
                         End If
                     Next
                 Else
-                    For K = 1 To pLegendGraphicsItemsOcsDS.Count
-                        m_pDynamicLegendElement.AddElement(pLegendGraphicsItemsOcsDS(K))
+                    For K = 1 To pPlacedLegendGraphics.Count
+                        m_pDynamicLegendElement.AddElement(pPlacedLegendGraphics(K))
                     Next
                 End If
             End If
         Else
             ' No graphic crossed the edge, so every placed graphic is added as it is.
-            For K = 1 To pLegendGraphicsItemsOcsDS.Count
-                m_pDynamicLegendElement.AddElement(pLegendGraphicsItemsOcsDS(K))
+            For K = 1 To pPlacedLegendGraphics.Count
+                m_pDynamicLegendElement.AddElement(pPlacedLegendGraphics(K))
             Next
         End If
 
