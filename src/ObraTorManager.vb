@@ -1141,19 +1141,19 @@ Public Class ObraTorManager
         Dim pPageFeature As IFeature
         Dim pPageElement As IElement
         Dim pPageEnvelope As IEnvelope
-        Dim pMapFrameFC As FENDEVEXMapSeries.FENDEVEXMapSeriesManager
+        Dim pMapSeriesManager As FENDEVEXMapSeries.FENDEVEXMapSeriesManager
 
         ' A new series manager is created for each call, so the Reset and SetMapFrame calls
         ' below do not touch the manager held by the instance.
-        pMapFrameFC = New FENDEVEXMapSeries.FENDEVEXMapSeriesManager()
+        pMapSeriesManager = New FENDEVEXMapSeries.FENDEVEXMapSeriesManager()
 
         Dim bSeriesFrame As Boolean
         bSeriesFrame = False
-        If pMapFrameFC.IsMapSeriesFrame(pLegendFrame) Then
+        If pMapSeriesManager.IsMapSeriesFrame(pLegendFrame) Then
 
             'The legend frame is a series frame.  Make sure the
             'series pages can be drawn.
-            If pMapFrameFC.CanDrawPages(pLegendFrame) Then
+            If pMapSeriesManager.CanDrawPages(pLegendFrame) Then
                 bSeriesFrame = True
             End If
         End If
@@ -1170,14 +1170,14 @@ Public Class ObraTorManager
         If m_lSelectionOption > 1 And bSeriesFrame Then
             'Use the shape of the series page to select
             'legend items.
-            pMapFrameFC.Reset()
-            pMapFrameFC.SetMapFrame(pLegendFrame)
+            pMapSeriesManager.Reset()
+            pMapSeriesManager.SetMapFrame(pLegendFrame)
             ' Page number 0 means no page was given, so the default page of the series is
             ' used.
             If iPageNumber > 0 Then
-                pPageFeature = pMapFrameFC.GetPageFeature(iPageNumber)
+                pPageFeature = pMapSeriesManager.GetPageFeature(iPageNumber)
             Else
-                pPageFeature = pMapFrameFC.GetPageFeature(CInt(pMapFrameFC.DefaultPage))
+                pPageFeature = pMapSeriesManager.GetPageFeature(CInt(pMapSeriesManager.DefaultPage))
             End If
 
             'Spatial filters must be in map coordinates.
@@ -1457,7 +1457,7 @@ EndGetSimpleItems:
         Dim lIndex As Integer
         Dim lLastClassIndex As Integer
         Dim AllOthersWhereClause As String
-        Dim pRowPageGraphics As Collection
+        Dim pPageGraphics As Collection
         Dim lTextElementIndex As Integer
         Dim lDefaultSymbolIndex As Integer
 
@@ -1465,7 +1465,7 @@ EndGetSimpleItems:
         ' the last class as the all-other-values class.
         lLastClassIndex = pRendererClasses.ClassCount - 1
         AllOthersWhereClause = ""
-        pRowPageGraphics = New Collection
+        pPageGraphics = New Collection
         lTextElementIndex = 0
         lDefaultSymbolIndex = 1
 
@@ -1481,7 +1481,7 @@ EndGetSimpleItems:
 
             pTextElement = pElement
             If TypeOf pElement Is ITextElement Then
-                pRowPageGraphics.Add(pElement)
+                pPageGraphics.Add(pElement)
             Else
                 ' A non-text graphic in the layer name slot means no name was drawn, so the
                 ' slot is given back to the symbols.
@@ -1501,7 +1501,7 @@ EndGetSimpleItems:
             End If
             pElement = pLegendItemGraphics(lTextElementIndex)
             If TypeOf pElement Is ITextElement Then
-                pRowPageGraphics.Add(pElement)
+                pPageGraphics.Add(pElement)
             Else
                 lTextElementIndex = lTextElementIndex - 1
             End If
@@ -1534,47 +1534,47 @@ EndGetSimpleItems:
             '----------------------------------------------------------------------------------------
             'Check if the unique value renderer class uses a relationship.  If it uses a relationship
             'you have to modify the field name to include the table name.
-            Dim AllOthersPhrase As String
+            Dim ClassWhereClause As String
             If bUsesRelationship Then
                 If vFieldValue = "$$ALLOTHERVALUES" Then
 
                     'Trim off the leading "OR" from the where clause of the other values.
                     AllOthersWhereClause = Right(AllOthersWhereClause, Len(AllOthersWhereClause) - 2)
                     AllOthersWhereClause = "NOT (" & AllOthersWhereClause & ")"
-                    AllOthersPhrase = AllOthersWhereClause
+                    ClassWhereClause = AllOthersWhereClause
                 Else
-                    Dim sFieldName As String, lFieldIndex3 As Object
-                    Dim pField3 As IField
+                    Dim sFieldName As String, lFieldIndex As Object
+                    Dim pField As IField
                     sFieldName = pUniqueRenderer.Field(0)
-                    lFieldIndex3 = pTable.FindField(sFieldName)
-                    pField3 = pTable.Fields.Field(lFieldIndex3)
+                    lFieldIndex = pTable.FindField(sFieldName)
+                    pField = pTable.Fields.Field(lFieldIndex)
 
                     'Use display table.
-                    If pField3.Type = esriFieldType.esriFieldTypeString Then
+                    If pField.Type = esriFieldType.esriFieldTypeString Then
                         ' Single quotes inside a string value are doubled. Example: St. John's
                         ' becomes 'St. John''s'.
-                        AllOthersPhrase = sStringDelimiter & pUniqueRenderer.Field(0) & _
+                        ClassWhereClause = sStringDelimiter & pUniqueRenderer.Field(0) & _
                         sEndstringDelimiter & " = '" & Replace(pUniqueRenderer.Value(lIndex), "'", "''") & "'"
                     Else
                         ' Non-string values are inserted as written, without quotes.
-                        AllOthersPhrase = sStringDelimiter & pUniqueRenderer.Field(0) & _
+                        ClassWhereClause = sStringDelimiter & pUniqueRenderer.Field(0) & _
                         sEndstringDelimiter & " = " & pUniqueRenderer.Value(lIndex)
                     End If
 
                     'Maintain a where clause for all other values.
-                    AllOthersWhereClause = AllOthersWhereClause & "OR (" & AllOthersPhrase & ") "
+                    AllOthersWhereClause = AllOthersWhereClause & "OR (" & ClassWhereClause & ") "
                 End If
             Else
                 ' Without a relationship, the renderer builds the clause for the class against
                 ' the table.
-                AllOthersPhrase = pRendererClasses.WhereClause(lIndex, pTable)
+                ClassWhereClause = pRendererClasses.WhereClause(lIndex, pTable)
             End If
             '----------------------------------------------------------------------------------------
             'Combine the where clause with the definition query if it exists.
             If sDefinitionQuery = "" Then
-                sClassQuery = AllOthersPhrase
+                sClassQuery = ClassWhereClause
             Else
-                sClassQuery = "( " & sDefinitionQuery & ") AND " & AllOthersPhrase
+                sClassQuery = "( " & sDefinitionQuery & ") AND " & ClassWhereClause
             End If
 
             If m_lSelectionOption = 0 Or m_lSelectionOption = 2 Then
@@ -1612,7 +1612,7 @@ EndGetSimpleItems:
                 pElement = pLegendItemGraphics(lIndex + 1 + lTextElementIndex)
             End If
             '-------------------------------------------------------------------------------
-            pRowPageGraphics.Add(pElement)
+            pPageGraphics.Add(pElement)
             bIntersects = True
 EndClassItems:
         Next
@@ -1620,13 +1620,13 @@ EndClassItems:
         ' If no class has a feature on the page, the empty collection is returned, so the
         ' layer name and heading are dropped along with the classes.
         If bIntersects Then
-            GetUniqueValueRendererGraphics = pRowPageGraphics
+            GetUniqueValueRendererGraphics = pPageGraphics
         End If
 EndGetUniqueItems:
     End Function
 
     '-----------------------------------------------------------------------------------------------------
-    'Function:  GetClassBreakRendererGraphics
+    'Function:  GetClassBreaksRendererGraphics
     '
     'Purpose:   Returns the Dynamic Legend class break symbol graphics of the classes whose features
     '           intersect the page.
@@ -1755,12 +1755,12 @@ EndGetUniqueItems:
         'Walk through each class break and get the features of the class on the page.
 
         Dim sClassQuery As String
-        Dim sBreakField As String
+        Dim sBreakClause As String
         Dim lIndex As Integer
-        Dim pRowPageGraphics As Collection
+        Dim pPageGraphics As Collection
         Dim lTextElementIndex As Integer
 
-        pRowPageGraphics = New Collection
+        pPageGraphics = New Collection
         lTextElementIndex = 0
 
         If plegenditem.ShowLayerName And Len(plegenditem.Layer.Name) > 0 Then
@@ -1770,7 +1770,7 @@ EndGetUniqueItems:
 
             pTextElement = pElement
             If TypeOf pElement Is ITextElement Then
-                pRowPageGraphics.Add(pElement)
+                pPageGraphics.Add(pElement)
             Else
                 lTextElementIndex = lTextElementIndex - 1
             End If
@@ -1781,7 +1781,7 @@ EndGetUniqueItems:
             lTextElementIndex = lTextElementIndex + 1
             pElement = pLegendItemGraphics(lTextElementIndex)
             If TypeOf pElement Is ITextElement Then
-                pRowPageGraphics.Add(pElement)
+                pPageGraphics.Add(pElement)
             Else
                 lTextElementIndex = lTextElementIndex - 1
             End If
@@ -1798,22 +1798,22 @@ EndGetUniqueItems:
             'Build the where clause of the class break.
             If bUsesRelationship Then
                 If lIndex = 0 Then
-                    sBreakField = "( " & sStringDelimiter & pClassBreaksRenderer.Field & _
+                    sBreakClause = "( " & sStringDelimiter & pClassBreaksRenderer.Field & _
                     sEndstringDelimiter & " <= " & pClassBreaksRenderer.Break(lIndex) & " )"
 
                 Else
-                    sBreakField = "( " & sStringDelimiter & pClassBreaksRenderer.Field & _
+                    sBreakClause = "( " & sStringDelimiter & pClassBreaksRenderer.Field & _
                        sEndstringDelimiter & " > " & pClassBreaksRenderer.Break(lIndex - 1) & " AND " & _
                        sStringDelimiter & pClassBreaksRenderer.Field & _
                        sEndstringDelimiter & " <= " & pClassBreaksRenderer.Break(lIndex) & " )"
                 End If
             Else
                 If lIndex = 0 Then
-                    sBreakField = "( " & sStartDelimiter & pClassBreaksRenderer.Field & _
+                    sBreakClause = "( " & sStartDelimiter & pClassBreaksRenderer.Field & _
                        sEndDelimiter & " <= " & pClassBreaksRenderer.Break(lIndex) & " )"
 
                 Else
-                    sBreakField = "( " & sStartDelimiter & pClassBreaksRenderer.Field & _
+                    sBreakClause = "( " & sStartDelimiter & pClassBreaksRenderer.Field & _
                        sEndDelimiter & " > " & pClassBreaksRenderer.Break(lIndex - 1) & " AND " & _
                        sStartDelimiter & pClassBreaksRenderer.Field & _
                        sEndDelimiter & " <= " & pClassBreaksRenderer.Break(lIndex) & " )"
@@ -1822,9 +1822,9 @@ EndGetUniqueItems:
 
             'Combine the where clause with the definition query if it exists.
             If sDefinitionQuery = "" Then
-                sClassQuery = sBreakField
+                sClassQuery = sBreakClause
             Else
-                sClassQuery = "( " & sDefinitionQuery & ") AND " & sBreakField
+                sClassQuery = "( " & sDefinitionQuery & ") AND " & sBreakClause
             End If
 
             'Constrain the geometry to the spatial definition of the layer.
@@ -1850,13 +1850,13 @@ EndGetUniqueItems:
             pElement = pLegendItemGraphics(lIndex + 1 + lTextElementIndex)
             ' The class symbol is graphic lIndex + 1 + lTextElementIndex. Example: with the
             ' layer name and heading shown, class 0 is graphic 3.
-            pRowPageGraphics.Add(pElement)
+            pPageGraphics.Add(pElement)
             bIntersects = True
 EndClassBreakItems:
         Next
 
         If bIntersects Then
-            GetClassBreaksRendererGraphics = pRowPageGraphics
+            GetClassBreaksRendererGraphics = pPageGraphics
         End If
 
 EndGetClassBreakItems:
@@ -1906,7 +1906,7 @@ EndGetClassBreakItems:
         Dim sParentBookKey As String
         Dim sParentSectionKey As String
         Dim sActiveTemplateKey As String
-        Dim vTemp As Object
+        Dim vApp As Object
         Dim pApp As IApplication
         Dim pdoc As IMxDocument
         Dim sSectionKey As String
@@ -1998,8 +1998,8 @@ EndGetClassBreakItems:
             'Get the frame proeperties for the layout legend frame.
 
             'Get a reference to the application object.
-            vTemp = CreateObject("esriFramework.AppRef")
-            pApp = CType(vTemp, IApplication)
+            vApp = CreateObject("esriFramework.AppRef")
+            pApp = CType(vApp, IApplication)
             pdoc = CType(pApp.Document, IMxDocument)
             pLayout = pdoc.PageLayout
 
@@ -2244,7 +2244,7 @@ EndGetClassBreakItems:
     End Function
 
     '-----------------------------------------------------------------------------------------------------
-    'Function:  TransformRotatedPageUnitsToMapUnit
+    'Function:  TransformRotatedPageUnitsToMapUnits
     '
     'Purpose:   Converts a page shape into the page geometry in map coordinates.  This function only works
     '           for polygons which are not rectangular or for rotated polygons.
@@ -2412,13 +2412,13 @@ EndGetClassBreakItems:
     '-----------------------------------------------------------------------------------------------------
     Private Function IsInArray(ByVal vArray As Object, ByRef vSearchItem As Object) As Boolean
         Dim I As Object
-        Dim v3 As Object
+        Dim vRounded As Object
 
         IsInArray = False
         For I = 0 To UBound(vArray)
             ' Values are rounded to whole numbers before comparison. Example: 2.6 matches 3.
-            v3 = FormatNumber(vArray(I), 0, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
-            If CInt(v3) = vSearchItem Then
+            vRounded = FormatNumber(vArray(I), 0, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+            If CInt(vRounded) = vSearchItem Then
                 IsInArray = True
                 Exit For
             End If
@@ -2463,29 +2463,29 @@ EndGetClassBreakItems:
     'Subroutines Used:  None.
     '-----------------------------------------------------------------------------------------------------
     Private Function StripTags(ByRef sExpression As String) As String
-        Dim dbPtr As Object
+        Dim lPassCount As Object
         Dim firstTag As Object, lastTag As Object
-        Dim l3 As Object
+        Dim lLength As Object
         Dim inputString As String
         Dim fixedString As String
 
         inputString = sExpression
         fixedString = sExpression
-        dbPtr = 0
+        lPassCount = 0
 
         Do While (InStr(1, fixedString, "<", vbTextCompare) >= 1 And InStr(1, fixedString, ">", vbTextCompare) >= 1)
-            dbPtr = dbPtr + 1
-            l3 = Len(fixedString)
+            lPassCount = lPassCount + 1
+            lLength = Len(fixedString)
             ' Each pass removes the text from the last < through the last >. Example:
             ' a<BOL>b</BOL> becomes a<BOL>b and then ab.
             lastTag = InStrRev(fixedString, ">", -1, vbTextCompare)
             firstTag = InStrRev(fixedString, "<", -1, vbTextCompare)
             If ((lastTag >= 1) And (firstTag >= 1)) AndAlso (lastTag > firstTag) Then
-                fixedString = Left(fixedString, (firstTag - 1)) & Right(fixedString, (l3 - lastTag))
+                fixedString = Left(fixedString, (firstTag - 1)) & Right(fixedString, (lLength - lastTag))
             End If
             ' When the last > comes before the last <, nothing is removed and the loop would
             ' not end. So it stops after 1000 passes and returns the text as stripped so far.
-            If dbPtr > 1000 Then
+            If lPassCount > 1000 Then
                 StripTags = fixedString
                 Exit Function
             End If
