@@ -142,16 +142,16 @@ Module General_Functions
     ''' The first map whose name equals sFrameName wins. Returns Nothing when none matches.
     ''' </summary>
     Public Function FindMap(ByRef pDoc As IMxDocument, ByRef sFrameName As String) As IMap
-        Dim pMap1 As IMap
+        Dim pMatchingMap As IMap
         Dim i As Integer
         For i = 0 To pDoc.Maps.Count - 1
             If pDoc.Maps.Item(i).Name = sFrameName Then
-                pMap1 = pDoc.Maps.Item(i)
+                pMatchingMap = pDoc.Maps.Item(i)
                 Exit For
             End If
         Next
-        If Not pMap1 Is Nothing Then
-            FindMap = pMap1
+        If Not pMatchingMap Is Nothing Then
+            FindMap = pMatchingMap
         End If
     End Function
 
@@ -346,7 +346,7 @@ Module General_Functions
         Dim i
         Dim pElements As IGraphicsContainer
         pElements = PageLayout
-        Dim pElement, pElement1 As IElement
+        Dim pElement, pChildElement As IElement
         pElements.Reset()
         pElement = pElements.Next
         Dim pThisFrameLegend As IMapSurroundFrame
@@ -363,15 +363,15 @@ Module General_Functions
             ElseIf TypeOf pElement Is IEnumElement Then
                 pEnumFrame = pElement
                 pEnumFrame.Reset()
-                pElement1 = pEnumFrame.Next
-                Do Until pElement1 Is Nothing
-                    If TypeOf pElement1 Is IMapSurroundFrame Then
-                        pThisFrameLegend = pElement1
+                pChildElement = pEnumFrame.Next
+                Do Until pChildElement Is Nothing
+                    If TypeOf pChildElement Is IMapSurroundFrame Then
+                        pThisFrameLegend = pChildElement
                         If TypeOf pThisFrameLegend.MapSurround Is ILegend Then
                             pFramesCollection.Add(pThisFrameLegend)
                         End If
                     End If
-                    pElement1 = pEnumFrame.Next
+                    pChildElement = pEnumFrame.Next
                 Loop
             ElseIf TypeOf pElement Is IGroupElement Then
                 pGroupElement = pElement
@@ -500,19 +500,19 @@ Module General_Functions
 
     Private Function GetUniqueLayerInGroup(ByRef pLayer As ILayer, ByRef sUniqueID As String) As ILayer
         Dim i
-        Dim pLayer1 As ILayer
+        Dim pChildLayer As ILayer
         Dim pCompLayer As ICompositeLayer
         pCompLayer = pLayer
 
         GetUniqueLayerInGroup = Nothing
         For i = 0 To pCompLayer.Count - 1
-            pLayer1 = pCompLayer.Layer(i)
-            If GetUniqueLayerID(pLayer1) = sUniqueID Then
-                GetUniqueLayerInGroup = pLayer1
+            pChildLayer = pCompLayer.Layer(i)
+            If GetUniqueLayerID(pChildLayer) = sUniqueID Then
+                GetUniqueLayerInGroup = pChildLayer
                 Exit Function
-            ElseIf TypeOf pLayer1 Is IGroupLayer Then
+            ElseIf TypeOf pChildLayer Is IGroupLayer Then
                 Dim pSearchLayer As ILayer
-                pSearchLayer = GetUniqueLayerInGroup(pLayer1, sUniqueID)
+                pSearchLayer = GetUniqueLayerInGroup(pChildLayer, sUniqueID)
                 If Not pSearchLayer Is Nothing Then
                     GetUniqueLayerInGroup = pSearchLayer
                     Exit For
@@ -538,17 +538,17 @@ Module General_Functions
 
     Private Sub UniqueGroupLayerIdentifiers(ByRef pLayer As ILayer)
         Dim i
-        Dim pLayer1 As ILayer
+        Dim pChildLayer As ILayer
         Dim pCompLayer As ICompositeLayer
         pCompLayer = pLayer
 
         For i = 0 To pCompLayer.Count - 1
-            pLayer1 = pCompLayer.Layer(i)
-            If Len(GetUniqueLayerID(pLayer1)) <= 0 Then
-                SetUniqueLayerID(pLayer1)
+            pChildLayer = pCompLayer.Layer(i)
+            If Len(GetUniqueLayerID(pChildLayer)) <= 0 Then
+                SetUniqueLayerID(pChildLayer)
             End If
-            If TypeOf pLayer1 Is IGroupLayer Then
-                UniqueGroupLayerIdentifiers(pLayer1)
+            If TypeOf pChildLayer Is IGroupLayer Then
+                UniqueGroupLayerIdentifiers(pChildLayer)
             End If
         Next
     End Sub
@@ -595,25 +595,25 @@ Module General_Functions
 	Public Function IsSupportedLegendItem(ByRef pLegendItem As ILegendItem3) As Boolean
 
 		Dim bSupported As Boolean = False
-		Dim bLayerVisible As Boolean = False
+		Dim bSupportedRenderer As Boolean = False
 		Dim pLayer As ILayer = pLegendItem.Layer
 
-		Dim pGeoFeatCls As IGeoFeatureLayer
+		Dim pGeoFeatureLayer As IGeoFeatureLayer
 
-		' bLayerVisible is set only by renderer type. Simple, unique value and class breaks
+		' bSupportedRenderer is set only by renderer type. Simple, unique value and class breaks
 		' renderers on a feature layer qualify. Other renderers and non-feature layers never do.
 		If TypeOf pLayer Is IFeatureLayer Then
-			pGeoFeatCls = pLayer
-			Dim pFeatureRenderer As IFeatureRenderer = pGeoFeatCls.Renderer
+			pGeoFeatureLayer = pLayer
+			Dim pFeatureRenderer As IFeatureRenderer = pGeoFeatureLayer.Renderer
 
 			If TypeOf pFeatureRenderer Is ISimpleRenderer Then
-				bLayerVisible = True
+				bSupportedRenderer = True
 
 			ElseIf TypeOf pFeatureRenderer Is IUniqueValueRenderer Then
-				bLayerVisible = True
+				bSupportedRenderer = True
 
 			ElseIf TypeOf pFeatureRenderer Is IClassBreaksRenderer Then
-				bLayerVisible = True
+				bSupportedRenderer = True
 
 			Else
 				' Do nothing...
@@ -656,7 +656,7 @@ Module General_Functions
 			End If
 		End If
 
-		If bLayerVisible And bMustBeVisible Then
+		If bSupportedRenderer And bMustBeVisible Then
 			bSupported = True
 		End If
 
