@@ -66,7 +66,7 @@ Module General_Functions
             MLProps = PropSet.GetProperty("SelriNexProperties")
             GetDynamicLegendProperties = MLProps.GetProperty("DynamicLegendProperties")
         Else
-            Err.Raise(-2147220991, "DynamicLegendProperties.GetDynamicLegendProperties", _
+            Err.Raise(vbObjectError + 513, "DynamicLegendProperties.GetDynamicLegendProperties", _
              "Group Element has no Dynamic Legend properties.")
         End If
     End Function
@@ -133,8 +133,7 @@ Module General_Functions
         If pFrameElement Is Nothing Then
             FindDataFrame = Nothing
         Else
-            Dim pMapFrame As IMapFrame = pFrameElement
-            FindDataFrame = pMapFrame
+            FindDataFrame = pFrameElement
         End If
     End Function
 

@@ -264,12 +264,8 @@ Public Class ObraTorManager
     'Inputs:    GroupElement as IGroupElement, SeriesProperties as IPropertySet
     '-----------------------------------------------------------------------------------------------------
     Sub AddDynamicLegendProperties(ByRef GroupElement As IGroupElement, ByRef SeriesProperties As IPropertySet)
-        Dim bOK As Object
-
-        bOK = SetDynamicLegendProperties(GroupElement, SeriesProperties)
-
         ' The failure is raised to the caller, not shown in a dialog.
-        If Not bOK Then
+        If Not SetDynamicLegendProperties(GroupElement, SeriesProperties) Then
             Err.Raise(vbObjectError + 513, "ObraTorManager.AddDynamicLegendProperties", "Error attempting to set Dynamic Legend properties.")
         End If
 
@@ -324,8 +320,8 @@ Public Class ObraTorManager
 
         'Get a reference to the application object.
         vApp = CreateObject("esriFramework.AppRef")
-        pApp = CType(vApp, IApplication)
-        pdoc = CType(pApp.Document, IMxDocument)
+        pApp = vApp
+        pdoc = pApp.Document
         pLayout = pdoc.PageLayout
 
         'Get a reference to the active view of the document.
@@ -334,7 +330,7 @@ Public Class ObraTorManager
 
         'Get a reference to the legend frame's active view and display.
         pLegendFrameMap = m_pLegendFrame.MapSurround.Map
-        pLegendFrameAV = CType(pLegendFrameMap, IActiveView)
+        pLegendFrameAV = pLegendFrameMap
         pLegendFrameDisplay = pLegendFrameAV.ScreenDisplay
 
         'Get a pointer to the legend of the legend frame.
@@ -497,10 +493,8 @@ Public Class ObraTorManager
             End If
             'Set the legend gragphic name so it can be identified as the legend title.
             Properties = CurrentGraphicsElement
-            Dim sName As String
-            sName = "LEGEND TITLE"
             ' This name marks the element as the legend title among the placed graphics.
-            Properties.Name = sName
+            Properties.Name = "LEGEND TITLE"
             'Add the title to the dynamic legend item collection.
             pPlacedLegendGraphics.Add(CurrentGraphicsElement)
             CurrentGraphicsElement = pEnumGraphics.Next
@@ -1999,8 +1993,8 @@ EndGetClassBreakItems:
 
             'Get a reference to the application object.
             vApp = CreateObject("esriFramework.AppRef")
-            pApp = CType(vApp, IApplication)
-            pdoc = CType(pApp.Document, IMxDocument)
+            pApp = vApp
+            pdoc = pApp.Document
             pLayout = pdoc.PageLayout
 
             'Get legend frame from the layout.
@@ -2355,10 +2349,8 @@ EndGetClassBreakItems:
     'Returns:   Double
     '-----------------------------------------------------------------------------------------------------
     Function Deg2Rad(ByRef dDeg As Double) As Double
-        Dim pi As Double
-        ' Atan(1) is pi / 4. Example: 90 degrees gives pi / 2, about 1.5708.
-        pi = Math.Atan(1) * 4
-        Deg2Rad = dDeg / 180 * pi
+        ' Example: 90 degrees gives pi / 2, about 1.5708.
+        Deg2Rad = dDeg / 180 * Math.PI
     End Function
 
 
